@@ -223,6 +223,141 @@ Partial Public Class ModComTCP
     End Function
 
     ''' <summary>
+    ''' Writes registers or a coil over TCP, the mirror of ReadPLCtcp. The runtime type of
+    ''' WriteValue picks the registers: a String two characters to a register, a Single or Double
+    ''' array two registers a value from index 1, another array one register a value from index 1,
+    ''' or a single value.
+    ''' </summary>
+    Public Function WritePLCtcp(ByRef Address As String, ByRef WriteValue As Object, Optional ByRef WriteSize As Object = Nothing) As Short
+        Dim TagId As Object
+        Dim Len1 As Integer
+        Dim PLCAddress As Short
+        Dim Ierr As String
+        Dim acub As Short
+        Dim ntime As Short
+        Dim RecLen As Short
+        If PLCComm.ProtectOn = -1 Then
+            If DateDiff(DateInterval.Hour, CType(PLCComm.DemoTime, Date), Now) > 2 Then
+                Ierr = "DEMO TIMED OUT,  please contact Vender: "
+                MsgBox(Ierr)
+                WritePLCtcp = 0
+                Exit Function
+            End If
+        End If
+
+        If IsNothing(WriteSize) Then
+            WriteSize = 1
+        End If
+
+        On Error Resume Next
+
+        '---- evaluate value writing to
+        If IsNumeric(Address) Then
+            Len1 = CInt(Address)
+            PLCAddress = -1
+        Else
+            If InStr(1, Address, ";") > 0 Then
+                PLCAddress = -1
+                ntime = PLCComm.ParseAdd(Address, Len1, PLCAddress, 0, 0, 0, 0, 0)
+                If ntime <> -1 Then
+                    WritePLCtcp = ntime
+                    Exit Function
+                End If
+            Else
+                TagId = PLCComm.ColTagName.Item(Address)
+                If IsNothing(TagId) Then
+                    WritePLCtcp = False
+                    Exit Function
+                End If
+                Dim regab As Object
+                regab = PLCComm.MESS(TagId).REGAB
+                PLCAddress = -1
+                ntime = PLCComm.ParseAdd(regab, Len1, PLCAddress, 0, 0, 0, 0, 0)
+                If ntime <> -1 Then
+                    WritePLCtcp = ntime
+                    Exit Function
+                End If
+            End If
+        End If
+
+        If PLCAddress = -1 Then
+            acub = Me.PLCAdd
+        Else
+            acub = PLCAddress
+        End If
+
+        If Me.DataCommBusy Then   ' this is another PLC is using the comm port
+            ntime = 966
+        Else
+            '----- turn the value into registers, indexed from 1
+            Dim S As String
+            Dim dindex As Short
+            Dim WriteRegs(250) As Integer
+            Dim i As Integer
+            S = WriteValue.GetType().Name
+            If (S = "String") Then
+                ' Two characters to a register, high byte first; characters past the end of the
+                ' text go out as 0.
+                Dim vOut(WriteSize + 1) As Byte
+                Dim sIn As String
+                sIn = WriteValue
+                Dim ascEnc As New System.Text.ASCIIEncoding
+                ascEnc.GetBytes(sIn, 0, Min(Len(sIn), CInt(WriteSize)), vOut, 0)
+                dindex = WriteSize \ 2 + WriteSize Mod 2
+                For i = 1 To dindex
+                    WriteRegs(i) = vOut(i * 2 - 2) * 256 + vOut(i * 2 - 1)
+                Next i
+            ElseIf (S = "Double[]" Or S = "Single[]") Then
+                ' Each float spans two registers, in the word order ReadPLCtcp decodes.
+                Dim FloatValue As Single
+                Dim HiWord As Integer
+                Dim LoWord As Integer
+                dindex = WriteSize * 2
+                For i = 1 To WriteSize
+                    FloatValue = WriteValue(i)
+                    DecToLongFloat(FloatValue, HiWord, LoWord)
+                    If m_ioWOrdOrder = ModComTCP.enWordOrder.HighByteFirst Then
+                        WriteRegs(i * 2 - 1) = HiWord
+                        WriteRegs(i * 2) = LoWord
+                    ElseIf m_ioWOrdOrder = ModComTCP.enWordOrder.LowByteFirst Then
+                        WriteRegs(i * 2 - 1) = LoWord
+                        WriteRegs(i * 2) = HiWord
+                    End If
+                Next i
+            ElseIf IsArray(WriteValue) Then
+                dindex = WriteSize
+                For i = 1 To dindex
+                    SignedIntToLong(WriteValue(i), WriteRegs(i))
+                Next i
+            Else
+                dindex = 1
+                SignedIntToLong(WriteValue, WriteRegs(1))
+            End If
+
+            ' One register goes out as a scalar (function 5 or 6), several as an array (function 16).
+            If dindex = 1 Then
+                WriteModRegTCP_Rtu(acub, Len1, WriteRegs(1), dindex)
+            Else
+                WriteModRegTCP_Rtu(acub, Len1, WriteRegs, dindex)
+            End If
+
+            Dim vdread() As Byte
+            ReDim vdread(500)
+            Dim vd As String
+            vd = tcpip.clientReadSyncMod(vdread, RecLen)
+        End If
+
+        ' Marks the write as finished, whatever its outcome.
+        Wdone = -1
+        ' True (-1) only when a reply came; otherwise 0, including when the port was busy.
+        If RecLen > 0 Then
+            WritePLCtcp = True
+        Else
+            WritePLCtcp = 0
+        End If
+    End Function
+
+    ''' <summary>
     ''' Serial read: resolves the address and station, then lets readmodregs_wait fill ReadValue
     ''' according to ioType. Returns the ParseAdd code, 966 when the port is busy, or the value from
     ''' readmodregs_wait.

@@ -197,6 +197,78 @@ Partial Public Class ModComTCP
         WriteModReg_Rtu = -1
     End Function
     ''' <summary>
+    ''' Builds one Modbus function 16 write of NumOfRegs holding registers, values taken from index
+    ''' 1, in ASCII or RTU framing and sends it on MSComm2. Like WriteModReg_Rtu it returns -1
+    ''' straight after sending.
+    ''' </summary>
+    Private Function WriteModMulReg_Rtu(ByRef slave As Short, ByRef Add As Object, ByRef values As Object, ByRef NumOfRegs As Short) As Short
+        Dim CRCFirst, CRCSecond As Byte 'the CRC bytes in the order they are sent
+        Dim TX As String
+        Dim TX_array(255) As Byte
+        Dim TxLen As Short
+        Dim BytesToRead As Short
+        Dim i As Short
+        Dim ModTimer As Date
+        Dim tDiffTime As Long
+
+        ModemInitMode = False
+        ' Holding registers only: 40010 and 400010 are both offset 9.
+        If Len(LTrim(CStr(Add))) = 6 Then
+            Offset = Add - 400001
+        Else
+            Offset = Add - 40001
+        End If
+        MOD_FUNC = 16
+        TX_array(0) = CByte(slave)
+        TX_array(1) = MOD_FUNC
+        TX_array(2) = Offset \ 256
+        TX_array(3) = Offset Mod 256
+        TX_array(4) = NumOfRegs \ 256
+        TX_array(5) = NumOfRegs Mod 256
+        TX_array(6) = NumOfRegs * 2
+        TxLen = 7
+        For i = 1 To NumOfRegs
+            TX_array(TxLen) = values(i) \ 256
+            TX_array(TxLen + 1) = values(i) Mod 256
+            TxLen = TxLen + 2
+        Next
+        ' The reply echoes slave, function, offset and count: 8 bytes with the CRC, 17 characters
+        ' in ASCII.
+        BytesToRead = 8
+        If m_ModBusMode = ModComTCP.EnModBusMode.Ascii Or ModBusModePub = 4 Then
+            TX = ":"
+            For i = 0 To TxLen - 1
+                TX = TX & Microsoft.VisualBasic.Strings.Right("00" & Hex(TX_array(i)), 2)
+            Next
+            TX += MakeLRC(TX)
+            TX += vbCrLf
+            BytesToRead = BytesToRead * 2 + 1
+        Else
+            crc_verVb(TX_array, TxLen, CRCFirst, CRCSecond)
+            TX_array(TxLen) = CRCFirst
+            TX_array(TxLen + 1) = CRCSecond
+        End If
+        ModTimer = Now
+        While Wdone = 0
+            System.Windows.Forms.Application.DoEvents()
+            tDiffTime = DateDiff(DateInterval.Second, ModTimer, Now)
+            If tDiffTime > 1 Then
+                Wdone = -1
+            End If
+        End While
+        MSComm2.DiscardInBuffer()
+        MSComm2.ReceivedBytesThreshold = BytesToRead
+        Wdone = 0
+        RWdoneTimer = Now
+        If m_ModBusMode = ModComTCP.EnModBusMode.Ascii Or ModBusModePub = 4 Then
+            SendString(1, TX)
+        Else
+            SendBytes(1, TX_array, TxLen + 2)
+        End If
+
+        WriteModMulReg_Rtu = -1
+    End Function
+    ''' <summary>
     ''' Builds a register or coil write with the TCP header and sends it through the tcpip form.
     ''' More than one register uses function 16.
     ''' </summary>
@@ -757,6 +829,13 @@ wendcrcerror:
 
 
     Private Sub ReadMRegRespmbp()
+    End Sub
+
+    ''' <summary>
+    ''' Called once a reply is decoded. The values already wait in CModData for ReadData, IOData
+    ''' and CommCompleteEx, so nothing more is done here.
+    ''' </summary>
+    Private Sub Process_IO()
     End Sub
 
 

@@ -77,6 +77,7 @@ Partial Public Class ModComTCP
         Ascii = 2
         SlaveRtu = 3
         SlaveAscii = 4
+        ModBusTCP = 5
     End Enum
 
     Public Enum EnPLCType As Integer
