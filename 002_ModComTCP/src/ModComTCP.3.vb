@@ -98,7 +98,7 @@ Partial Public Class ModComTCP
                 dindex = ReadSize * 2
             End If
 
-            ReadModRegsTCP_rtu(acub, Address, dindex)
+            ReadModRegsTCP_rtu(acub, Len1, dindex)
 
             Dim vdread() As Byte
             ReDim vdread(500)

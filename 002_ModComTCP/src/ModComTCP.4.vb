@@ -361,9 +361,10 @@ Partial Public Class ModComTCP
         End If
 
         If m_ModBusMode <> ModComTCP.EnModBusMode.Ascii Then
-            ' The length byte is 7 + 2 per register. Example: 2 registers gives 11, and 17 bytes
-            ' are sent (bytes 0 to 16).
-            RxLen = 7 + NumOfRegs * 2
+            ' The length byte is 7 + 2 per register for function 16: 2 registers gives 11, and 17
+            ' bytes are sent (bytes 0 to 16). A single write has length 6 and is 12 bytes long.
+            RxLen = 6
+            If NumOfRegs > 1 Then RxLen = 7 + NumOfRegs * 2
             'make the transaction id
             If xactionID < 65000 Then
                 ' The ID runs from 1 to 65000 and then restarts at 1, so it always fits the two

@@ -813,8 +813,7 @@ Rejected: 'Rejected message
         If (NumOfReg = 0) Then NumOfReg = 1
 
         For i = 1 To NumOfReg
-            tempi = tempi + i - 1
-            MData(i) = ModData(tempi)
+            MData(i) = ModData(tempi + i - 1)
 
         Next
 
