@@ -496,13 +496,12 @@ Partial Public Class ModComTCP
 	
     <System.ComponentModel.Browsable(False)> Property PortOpen() As Boolean
         Get
-            ' The getter reports the port's real state, not m_PortOpen. Setting False only records
-            ' the value and does not close the port.
+            ' The getter reports the port's real state, not m_PortOpen.
             PortOpen = MSComm2.IsOpen
         End Get
         Set(ByVal Value As Boolean)
             m_PortOpen = Value
-            If m_PortOpen = True Then MSComm2.Open()
+            If m_PortOpen = True Then MSComm2.Open() Else MSComm2.Close()
         End Set
     End Property
 

@@ -492,6 +492,7 @@ Partial Public Class ModComTCP
             ReadSize = 1
         End If
 
+        Pub_ioType = ioType
         FloatReadWrite = False
 
         Dim dindex As Short
@@ -592,7 +593,7 @@ Partial Public Class ModComTCP
             End If
         End If
 
-        If IsNothing(ReadSize) Then
+        If ReadSize = 0 Then
             ReadSize = 1
         End If
    
@@ -665,7 +666,7 @@ Partial Public Class ModComTCP
             End If
         End If
 
-        If IsNothing(ReadSize) Then
+        If ReadSize = 0 Then
             ReadSize = 1
         End If
 

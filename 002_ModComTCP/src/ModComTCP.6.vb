@@ -59,8 +59,6 @@ Partial Public Class ModComTCP
         Dim Messages(4) As Byte
         Dim RcvBuff() As Byte
         Dim MsgUB As Short
-        Dim WcharUB As Short
-        Dim NewUB As Short
         Dim MantissaHigh As Integer
         Dim MantissaLow As Integer
         Dim ModPLCAdd As Short
@@ -118,18 +116,28 @@ Partial Public Class ModComTCP
         MSComm2.Read(Wchar, 0, tempI3)
         '**************************************
 
+        ' An ASCII request is read whole, up to its closing CR LF: functions 15 and 16 run past the
+        ' first 17 characters.
+        If (m_ModBusMode = EnModBusMode.Ascii) Or (ModBusModePub = 4) Then
+            LRCTimer = Now
+            Do Until (Wchar(RcvSz - 1) = 10) Or (RcvSz = Wchar.Length) Or (TimeToExit > 1)
+                If MSComm2.BytesToRead > 0 Then RcvSz += MSComm2.Read(Wchar, RcvSz, Math.Min(MSComm2.BytesToRead, Wchar.Length - RcvSz))
+                TimeToExit = DateDiff(DateInterval.Second, LRCTimer, Now)
+            Loop
+        End If
+
         ModFun = Wchar(1)
         If (ModFun = 15) Or (ModFun = 16) Then
             tempHi = Wchar(4)
             tempHi *= 256
             tempLo = Wchar(5)
-            ' Bounds the frame this count implies against the 201-byte buffer before anything is
-            ' indexed by it. The frame needs 9 header and checksum bytes plus two per register, so
-            ' 10 registers need 29 bytes.
-            If ((tempHi + tempLo) * 2) + 9 > Wchar.Length Then GoTo BadFrame
+            ' Bounds the frame against the 201-byte buffer before anything is indexed by it. The
+            ' frame is 9 header and checksum bytes plus the byte count in byte 6, so 10 registers
+            ' need 29 bytes and 10 coils 11.
+            If Wchar(6) + 9 > Wchar.Length Then GoTo BadFrame
             NumOfRegs = tempHi + tempLo
 
-            tempj = 9 + (NumOfRegs * 2)
+            tempj = 9 + Wchar(6)
             If RcvSz < tempj Then
                 tempI2 = (tempj - RcvSz) - 1
                 LRCTimer = Now
@@ -137,15 +145,14 @@ Partial Public Class ModComTCP
                     TimeToExit = DateDiff(DateInterval.Second, LRCTimer, Now)
                 Loop
 
-                tempI3 = Math.Min(MSComm2.BytesToRead, Wchar.Length)
-                MSComm2.Read(Wchar, 0, tempI3)
+                ' The rest goes after the bytes already read.
+                tempI3 = Math.Min(MSComm2.BytesToRead, tempj - RcvSz)
+                ReDim RcvBuff(tempI3 - 1)
+                MSComm2.Read(RcvBuff, 0, tempI3)
 
                 MsgUB = UBound(RcvBuff)
-                WcharUB = UBound(Wchar)
-                NewUB = (WcharUB + MsgUB) + 1
-                ReDim Preserve Wchar(NewUB)
                 For CopyIdx = 0 To MsgUB
-                    Wchar((WcharUB + CopyIdx) + 1) = RcvBuff(CopyIdx)
+                    Wchar(RcvSz + CopyIdx) = RcvBuff(CopyIdx)
                 Next
                 RcvSz = tempj
             End If
@@ -295,22 +302,27 @@ Partial Public Class ModComTCP
             tempLo = Wchar(5)
             NumOfRegs = CShort(tempHi + tempLo)
             X1 = Wchar(6)
-            ' Each loop pass takes one big-endian word from the data starting at byte 7 and steps
-            ' k by 2, so ceiling(count / 2) entries are written. A count of 4 writes two words,
-            ' from bytes 7-8 and 9-10.
-            If Not ModDataRangeValid(StartAdd, (NumOfRegs + 1) \ 2) Then GoTo BadFrame
+            ' The data starts at byte 7. Function 16 takes one big-endian word per register, so a
+            ' count of 2 writes the words from bytes 7-8 and 9-10. Function 15 stores coil k as 1
+            ' or 0 from bit k Mod 8 of data byte k \ 8.
+            If Not ModDataRangeValid(StartAdd, NumOfRegs) Then GoTo BadFrame
 
+            If ModFun = 15 Then
+                For k = 0 To NumOfRegs - 1
+                    ModData(StartAdd + k) = bit_value(Wchar(7 + k \ 8), k Mod 8)
+                Next
+            Else
+                For k = 0 To (NumOfRegs * 2) - 1 Step 2
 
-            For k = 0 To NumOfRegs - 1 Step 2
+                    tempHi = Wchar(7 + k)
+                    tempHi *= 256
+                    tempLo = Wchar(k + 8)
+                    DataMod = tempHi + tempLo
 
-                tempHi = Wchar(7 + k)
-                tempHi *= 256
-                tempLo = Wchar(k + 8)
-                DataMod = tempHi + tempLo
-
-                ModData(StartAdd + RegCnt) = DataMod
-                RegCnt += 1
-            Next
+                    ModData(StartAdd + RegCnt) = DataMod
+                    RegCnt += 1
+                Next
+            End If
 
             RespModSlv_rtu(StartAdd, NumOfRegs, DataMod, WriteType, ModFun)
 
@@ -698,7 +710,7 @@ Rejected: 'Rejected message
 
 
                 'GET THE NUMBER OF BYTES INVOLVED
-                NumOfbytes = (NumOfRegs \ 8) + 1
+                NumOfbytes = ByteVal
                 ' TempSendBuff holds 126 bytes; the 5 covers the address, function, byte count and
                 ' two CRC bytes. Register reads therefore fit at most 60 registers.
                 If NumOfbytes + 5 > TempSendBuff.Length Then Exit Sub
@@ -794,7 +806,11 @@ Rejected: 'Rejected message
 
         RWdoneTimer = Now()
 
-        SendBytes(tempS1, TempSendBuff, (tempI3 + 2))
+        If (m_ModBusMode = EnModBusMode.Ascii) Or (ModBusModePub = 4) Then
+            SendString(tempS1, temp_SendbuffVB)
+        Else
+            SendBytes(tempS1, TempSendBuff, (tempI3 + 2))
+        End If
 
         RWTimer = Now()
 
@@ -830,14 +846,14 @@ Rejected: 'Rejected message
 
 
     ''' <summary>
-    ''' DataArr is filled from index 1 while CModData is read from index 0.
+    ''' DataArr is filled from index 1, as the decoder fills CModData.
     ''' </summary>
     Public Sub IOData(ByRef DataArr As Object(), ByRef Size_Renamed As Short)
 
         Dim i As Short
 
         For i = 1 To Size_Renamed
-            DataArr(i) = CModData(i - 1)
+            DataArr(i) = CModData(i)
         Next
 
     End Sub

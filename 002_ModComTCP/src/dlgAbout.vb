@@ -16,6 +16,8 @@ Public Class dlgAbout
     End Sub
 
     Private Sub InitializeComponent()
+        ' The library's own assembly: My.Application.Info describes the program that loaded it.
+        Dim Info As New Microsoft.VisualBasic.ApplicationServices.AssemblyInfo(GetType(dlgAbout).Assembly)
         Me.lblTitle = New System.Windows.Forms.Label
         Me.OK_Button = New System.Windows.Forms.Button
         Me.SuspendLayout()
@@ -25,7 +27,7 @@ Public Class dlgAbout
         Me.lblTitle.Location = New System.Drawing.Point(12, 12)
         Me.lblTitle.Name = "lblTitle"
         Me.lblTitle.Size = New System.Drawing.Size(260, 40)
-        Me.lblTitle.Text = My.Application.Info.Title & vbCrLf & "Version " & My.Application.Info.Version.ToString
+        Me.lblTitle.Text = Info.Title & vbCrLf & "Version " & Info.Version.ToString
         '
         'OK_Button
         '
@@ -46,7 +48,7 @@ Public Class dlgAbout
         Me.MinimizeBox = False
         Me.Name = "dlgAbout"
         Me.StartPosition = System.Windows.Forms.FormStartPosition.CenterParent
-        Me.Text = "About " & My.Application.Info.Title
+        Me.Text = "About " & Info.Title
         Me.ResumeLayout(False)
     End Sub
 
