@@ -56,6 +56,38 @@ Public Class ControlTests
                                  Assert.Equal({0, &H4148}, {LowFirst(1), LowFirst(2)})
                                  Assert.Equal(-1S, Window.ModCom1.ReadPLCtcp("404140", Back, 1))
                                  Assert.Equal(12.5F, Back(1))
+                                 Dim One As Single
+                                 Assert.Equal(-1S, Window.ModCom1.WritePLCtcp("404150", New Single() {0, 100.25F}, 1))
+                                 Assert.Equal(-1S, Window.ModCom1.ReadPLCtcp("404150", One))
+                                 Assert.Equal(100.25F, One)
+                             End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub SecondPLCTypeWritesCoilsAndRegistersByRawAddress()
+        Plc.WithWindow(True, Sub(Window)
+                                 Dim Coils(10) As Integer
+                                 Dim Regs(10) As Integer
+                                 Window.ModCom1.PLCType = ModComTCP.ModComTCP.EnPLCType.EnType2
+                                 Assert.Equal(-1S, Window.ModCom1.WritePLCtcp("18", 1))
+                                 Assert.Equal(-1S, Window.ModCom1.WritePLCtcp("1020", 1))
+                                 Assert.Equal(-1S, Window.ModCom1.WritePLCtcp("4010", 55))
+                                 Assert.Equal(-1S, Window.ModCom1.ReadPLCtcp("18", Coils, 1))
+                                 Assert.Equal(1, Coils(1))
+                                 Window.ModCom1.PLCType = ModComTCP.ModComTCP.EnPLCType.EnModbusTCP
+                                 Window.ModCom1.ReadPLCtcp("001021", Coils, 1)
+                                 Assert.Equal(1, Coils(1))
+                                 Window.ModCom1.ReadPLCtcp("404011", Regs, 1)
+                                 Assert.Equal(55, Regs(1))
+                             End Sub)
+    End Sub
+
+    <Fact>
+    Public Sub ExceptionReplyPastTheLastRegisterIsABadResponse()
+        Plc.WithWindow(True, Sub(Window)
+                                 Dim Regs(10) As Integer
+                                 Assert.Equal(0S, Window.ModCom1.WritePLCtcp("465536", Regs, 2))
+                                 Assert.Equal(0S, Window.ModCom1.ReadPLCtcp("465536", Regs, 2))
                              End Sub)
     End Sub
 

@@ -23,8 +23,8 @@ Partial Public Class ModComTCP
         StartAdd = add
         adCheck = LTrim(add)
         F_CODE = slave
-        ' F_CODE is the slave number made positive. Only the binary RTU frame uses it; the ASCII
-        ' frame formats slave directly.
+        ' F_CODE is the slave number made positive. Only the binary frame uses it, as its unit ID;
+        ' the ASCII frame formats slave directly.
         If (F_CODE) < 0 Then
             F_CODE = F_CODE * -1
         End If
@@ -128,8 +128,13 @@ Partial Public Class ModComTCP
             If (m_PLCType = EnPLCType.EnType2) Then
                 ModAdd = StartAdd \ 1000
                 Select Case ModAdd
-                    ' Class 0 sets nothing, so the previous Offset and function codes are reused.
+                    ' Class 0 holds the coils from 1, as the writes number them.
                     Case 0
+                        Offset = StartAdd - 1
+                        RegHLen = (NumOfRegs - 1) \ 8 + 1
+                        RtuLen = RegHLen * ilen + 5
+                        MOD_FUNC = 1
+                        ModFuncEx = 1
                     Case 1
                         Offset = StartAdd
                         RegHLen = (NumOfRegs - 1) \ 8 + 1
@@ -189,7 +194,7 @@ Partial Public Class ModComTCP
                 ' 6 the send below puts out 12 bytes.
                 TCPresp(5) = 6
 
-                TCPresp(6) = 0
+                TCPresp(6) = F_CODE
                 TCPresp(7) = MOD_FUNC
                 ' Offset and NumOfRegs go out high byte first and must stay within 0..65535.
                 ' Outside that range the Byte assignments fail.
@@ -207,7 +212,11 @@ Partial Public Class ModComTCP
 
             RWdoneTimer = Now
 
-            tcpip.clientSendData(TCPresp, TCPresplen + 6)
+            If m_ModBusMode = EnModBusMode.Ascii Or ModBusModePub = 4 Then
+                tcpip.clientSendData(System.Text.Encoding.ASCII.GetBytes(RtuStr), Len(RtuStr))
+            Else
+                tcpip.clientSendData(TCPresp, TCPresplen + 6)
+            End If
 
             RWTimer = Now
             ReadLastDevice = slave
@@ -329,6 +338,11 @@ Partial Public Class ModComTCP
                 ModAdd = StartAdd \ 1000
                 Select Case ModAdd
                     Case 0
+                        Offset = StartAdd - 1
+                        RegHLen = (NumOfRegs - 1) \ 8 + 1
+                        RtuLen = RegHLen * ilen + 5
+                        MOD_FUNC = 1
+                        ModFuncEx = 1
                     Case 1
                         Offset = StartAdd
                         RegHLen = (NumOfRegs - 1) \ 8 + 1
@@ -501,6 +515,8 @@ Partial Public Class ModComTCP
         End Get
         Set(ByVal Value As Boolean)
             m_PortOpen = Value
+            ' A port already in the state asked for is left as it is; opening it twice throws.
+            If m_PortOpen = MSComm2.IsOpen Then Exit Property
             If m_PortOpen = True Then MSComm2.Open() Else MSComm2.Close()
         End Set
     End Property

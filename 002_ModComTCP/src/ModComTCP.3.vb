@@ -93,7 +93,7 @@ Partial Public Class ModComTCP
                 ' Each register holds two characters, so the count is rounded up. For example,
                 ' ReadSize 5 gives 5 \ 2 + 5 Mod 2 = 3 registers.
                 dindex = ReadSize \ 2 + ReadSize Mod 2
-            ElseIf (S = "Double[]" Or S = "Single[]") Then
+            ElseIf (S = "Double[]" Or S = "Single[]" Or S = "Double" Or S = "Single") Then
                 ' Each float spans two registers. For example, ReadSize 4 requests 8 registers.
                 dindex = ReadSize * 2
             End If
@@ -113,6 +113,8 @@ Partial Public Class ModComTCP
             ' Modbus TCP replies start with a 7-byte MBAP header, so the function code is at index
             ' 7, the byte count at 8, and data begins at index 9.
             FunctCode = vdread(7)
+            ' An exception reply (the function code with its high bit set) carries no values.
+            If FunctCode >= &H80 Then RecLen = 0
             If FunctCode > 2 And FunctCode < 5 Then
                 '*********************************************  Case: 3
                 Dim icnt As Short
@@ -345,6 +347,8 @@ Partial Public Class ModComTCP
             ReDim vdread(500)
             Dim vd As String
             vd = tcpip.clientReadSyncMod(vdread, RecLen)
+            ' An exception reply (the function code with its high bit set) means nothing was written.
+            If vdread(7) >= &H80 Then RecLen = 0
         End If
 
         ' Marks the write as finished, whatever its outcome.
@@ -393,9 +397,10 @@ Partial Public Class ModComTCP
 
         Pub_ioType = ioType
         Dim dindex As Short
-        ' ioType 2 to 5 are float reads that take two registers per value. Pub_ioType and
-        ' FloatReadWrite are shared fields, so they must be set before the read starts.
-        If ioType = 2 Or ioType = 3 Or ioType = 5 Or ioType = 4 Then
+        ' ioType 2 to 4 are float reads that take two registers per value; 5 is a signed register.
+        ' Pub_ioType and FloatReadWrite are shared fields, so they must be set before the read
+        ' starts.
+        If ioType = 2 Or ioType = 3 Or ioType = 4 Then
             FloatReadWrite = True
             dindex = ReadSize * 2
         Else
@@ -672,7 +677,7 @@ Partial Public Class ModComTCP
 
         Pub_ioType = ioType
         Dim dindex As Short
-        If ioType = 2 Or ioType = 3 Or ioType = 5 Or ioType = 4 Then
+        If ioType = 2 Or ioType = 3 Or ioType = 4 Then
             FloatReadWrite = True
             dindex = ReadSize * 2
         Else
@@ -754,12 +759,14 @@ Partial Public Class ModComTCP
             MSComm2.DtrEnable = True
         End If
         MSComm2.Write(line1)
-        ' RTS is released only if the output buffer is already empty. If bytes are still queued,
-        ' RTS stays raised. DTR is never lowered here.
+        ' The enable line is released once the output buffer has drained, so the reply can be
+        ' received.
+        Do While (m_RS485Mode = EnRS485Mode.RTS Or m_RS485Mode = EnRS485Mode.DTR) And MSComm2.BytesToWrite > 0
+        Loop
         If m_RS485Mode = EnRS485Mode.RTS Then '(*set rs485 back to rec after data sent
-            If MSComm2.BytesToWrite < 1 Then
-                MSComm2.RtsEnable = False
-            End If
+            MSComm2.RtsEnable = False
+        ElseIf m_RS485Mode = EnRS485Mode.DTR Then
+            MSComm2.DtrEnable = False
         End If
     End Sub
     Private Sub SendBytes(ByRef Channel As Object, ByRef msgb() As Byte, ByVal bytSize As Integer)
@@ -774,11 +781,13 @@ Partial Public Class ModComTCP
             MSComm2.DtrEnable = True
         End If
         MSComm2.Write(msgb, 0, bytSize)
-        ' As in SendString, RTS drops only when BytesToWrite is 0, and DTR stays raised.
+        ' As in SendString, the enable line drops once the output buffer has drained.
+        Do While (m_RS485Mode = EnRS485Mode.RTS Or m_RS485Mode = EnRS485Mode.DTR) And MSComm2.BytesToWrite > 0
+        Loop
         If m_RS485Mode = EnRS485Mode.RTS Then 'set rs485 back to rec after data sent
-            If MSComm2.BytesToWrite < 1 Then
-                MSComm2.RtsEnable = False
-            End If
+            MSComm2.RtsEnable = False
+        ElseIf m_RS485Mode = EnRS485Mode.DTR Then
+            MSComm2.DtrEnable = False
         End If
     End Sub
 End Class 'ModComTCP

@@ -139,7 +139,7 @@ Partial Public Class ModComTCP
                     MOD_FUNC = 6
                     ModFuncEx = 3
                 Case 4 ' holding registers
-                    Offset = AddInt - 40001
+                    Offset = AddInt
                     BytesToRead = BytesToRecHi * 2 + 6
                     MOD_FUNC = 6
                     ModFuncEx = 4
@@ -340,10 +340,21 @@ Partial Public Class ModComTCP
                 Case 0 ' discrete outputs
                     Offset = AddInt - 1
                     BytesToRead = NumOfRegs * 2 + 6
+                    If values <> 0 Then
+                        values = 65280
+                    Else
+                        values = 0
+                    End If
+                    MOD_FUNC = &H5S
                     ModFuncEx = 1
                 Case 1 ' discrete inputs
                     Offset = AddInt
                     BytesToRead = NumOfRegs * 2 + 6
+                    If values <> 0 Then
+                        values = 65280
+                    Else
+                        values = 0
+                    End If
                     MOD_FUNC = &H5S
                     ModFuncEx = 1
 
@@ -353,7 +364,7 @@ Partial Public Class ModComTCP
                     MOD_FUNC = 6
                     ModFuncEx = 3
                 Case 4 ' holding registers
-                    Offset = AddInt - 40001
+                    Offset = AddInt
                     BytesToRead = NumOfRegs * 2 + 6
                     MOD_FUNC = 6
                     ModFuncEx = 4
@@ -379,13 +390,13 @@ Partial Public Class ModComTCP
             'set protocol =0
             TX_array(2) = 0
             TX_array(3) = 0
-            'unit identifier
+            'length, high byte
             TX_array(4) = 0
             'puts length
             'low reolay length
             TX_array(5) = RxLen
-            'hi
-            TX_array(6) = 0
+            'unit identifier
+            TX_array(6) = slave
             'function code
             TX_array(7) = MOD_FUNC
             'offset

@@ -518,6 +518,7 @@ RejectedT2:
 
         '''''***********************************************************
 Rejected: 'Rejected message
+        CurAdd = StartAdd
 
         ' CModRcv holds 156 entries; the copies below clamp to it.
         ReDim CModRcv(155)

@@ -119,7 +119,7 @@ Partial Public Class ModComTCP
     Private Sub RespModSlv_rtuFMTR(ByRef DeviceAddress As Short, ByRef Address As Integer, ByRef NumOfRegs As Short, ByRef DataMod As Integer, ByRef WriteType As Boolean, ByRef WModFunc As Short, ByRef LclModFuncEx As Short)
         Dim CRCLo As Byte, bytecnt As Short
         Dim M As Short, ModRegCnt As Integer, ModLong As Integer
-        Dim ModByte(125) As Byte, ModFloat As Single, CRCHi As Byte
+        Dim ModByte(255) As Byte, ModFloat As Single, CRCHi As Byte
         Dim crc As Integer, crcString As String
         Dim ModMessLen As Short, ModIndexLoc As Short
         Dim RegIndex As Short
@@ -191,6 +191,12 @@ Partial Public Class ModComTCP
 
             ModByte(0) = DeviceAddress
             ModByte(1) = WModFunc
+            ' Register values come from the data table from the raw start address, one entry a value.
+            If LclModFuncEx > 1 Then
+                For KK = 1 To NumOfRegs
+                    MdataPar(KK) = ModData(Address + KK - 1)
+                Next KK
+            End If
 
             Select Case LclModFuncEx
                 Case 1
@@ -295,7 +301,7 @@ Partial Public Class ModComTCP
             End If
 
             If WModFunc = 15 Or WModFunc = 16 Then
-                MmodIndex = MmodIndex & Chr(DataMod \ 256) & Chr(DataMod Mod 256)
+                MmodIndex = MmodIndex & Chr(NumOfRegs \ 256) & Chr(NumOfRegs Mod 256)
                 ModByte(4) = NumOfRegs \ 256
                 ModByte(5) = NumOfRegs Mod 256
             End If

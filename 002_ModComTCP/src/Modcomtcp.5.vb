@@ -63,6 +63,8 @@ Waitstart:
         End If
 
         Ok = ReadModRegs_rtu(slave, Address, NumOfRegs)
+        ' A request that could not be sent leaves Ok at 0, and the read fails.
+        If Ok <> -1 Then Rnext = 0 : Exit Function
 
 Waitloop:
 
@@ -80,6 +82,7 @@ Waitloop:
         Loop While DateDiff(DateInterval.Second, RWdoneTimer, CurrTime) < 2
         If DateDiff(DateInterval.Second, RWdoneTimer, CurrTime) >= 2 Then
             readmodregs_wait = 0
+            Rnext = 0
             Exit Function
 
         ElseIf RespModErr = 0 Then
@@ -118,9 +121,9 @@ Waitloop:
                             Next i
                         Else
                             If ioType = 2 Then
-                                ResponseValue(i) = LongFloatToDec(CModData(j), CModData(j + 1))
+                                ResponseValue = LongFloatToDec(CModData(1), CModData(2))
                             ElseIf ioType = 3 Then
-                                ResponseValue(i) = LongFloatToDec(CModData(j + 1), CModData(j))
+                                ResponseValue = LongFloatToDec(CModData(2), CModData(1))
                             End If
                         End If
                     End If
@@ -317,7 +320,7 @@ LNoName:
         End If
         'Define the vector to be sent------------------------------------------
         ReDim VarReg(ReadSize * 8)
-        If ioType = 2 Or ioType = 3 Or ioType = 5 Or ioType = 4 Then
+        If ioType = 2 Or ioType = 3 Or ioType = 4 Then
             res = 1
             xPos = 0
 NewConversion:
@@ -342,8 +345,8 @@ NewConversion:
 
             DefRet = writemodreg_wait(slave1, ModAdd, V1, ReadSize)
             ModAdd = ModAdd + 1
-            ' DefRet keeps only the result of this second write.
-            DefRet = writemodreg_wait(slave1, ModAdd, V2, ReadSize)
+            ' DefRet stays -1 only when both words were written.
+            DefRet = DefRet And writemodreg_wait(slave1, ModAdd, V2, ReadSize)
         Else
             If ioType = 5 Then
                 Dim V1 As Integer
