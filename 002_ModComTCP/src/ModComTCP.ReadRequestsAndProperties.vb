@@ -164,8 +164,8 @@ Partial Public Class ModComTCP
 
             End If
 
-            ' ModBusModePub = 4 is also treated as ASCII, whatever m_ModBusMode holds.
-            If m_ModBusMode = EnModBusMode.Ascii Or ModBusModePub = 4 Then
+            ' ModBusModePub = EnModBusMode.SlaveAscii is also treated as ASCII, whatever m_ModBusMode holds.
+            If m_ModBusMode = EnModBusMode.Ascii Or ModBusModePub = EnModBusMode.SlaveAscii Then
                 RtuStr = ":" & Microsoft.VisualBasic.Right("00" & Hex(slave), 2) & Microsoft.VisualBasic.Right("00" & Hex(MOD_FUNC), 2) & Microsoft.VisualBasic.Right("0000" & Hex(Offset), 4) & Microsoft.VisualBasic.Right("0000" & Hex(NumOfRegs), 4)
                 RtuStr = RtuStr & MakeLRC(RtuStr)
                 RtuStr = RtuStr & vbCrLf
@@ -212,7 +212,7 @@ Partial Public Class ModComTCP
 
             RWdoneTimer = Now
 
-            If m_ModBusMode = EnModBusMode.Ascii Or ModBusModePub = 4 Then
+            If m_ModBusMode = EnModBusMode.Ascii Or ModBusModePub = EnModBusMode.SlaveAscii Then
                 tcpip.clientSendData(System.Text.Encoding.ASCII.GetBytes(RtuStr), Len(RtuStr))
             Else
                 tcpip.clientSendData(TCPresp, TCPresplen + 6)
@@ -371,7 +371,7 @@ Partial Public Class ModComTCP
 
             End If
 
-            If m_ModBusMode = EnModBusMode.Ascii Or ModBusModePub = 4 Then
+            If m_ModBusMode = EnModBusMode.Ascii Or ModBusModePub = EnModBusMode.SlaveAscii Then
                 RtuStr = ":" & Microsoft.VisualBasic.Right("00" & Hex(slave), 2) & Microsoft.VisualBasic.Right("00" & Hex(MOD_FUNC), 2) & Microsoft.VisualBasic.Right("0000" & Hex(Offset), 4) & Microsoft.VisualBasic.Right("0000" & Hex(NumOfRegs), 4)
                 RtuStr = RtuStr & MakeLRC(RtuStr)
                 RtuStr = RtuStr & vbCrLf
@@ -405,7 +405,7 @@ Partial Public Class ModComTCP
             RWdoneTimer = Now
 
 
-            If m_ModBusMode = EnModBusMode.Ascii Or ModBusModePub = 4 Then
+            If m_ModBusMode = EnModBusMode.Ascii Or ModBusModePub = EnModBusMode.SlaveAscii Then
                 SendString(ilen, RtuStr)
             Else
                 SendBytes(ilen, TCPresp, 8)
@@ -666,9 +666,9 @@ Partial Public Class ModComTCP
             m_ModBusMode = Value
             ModBusModePub = m_ModBusMode
             RaiseEvent ModBusModeChange()
-            ' Modes 3 and 4 get a 50001-element ModData, and the others get 6 elements. ReDim
+            ' The two slave modes get a 50001-element ModData, and the others get 6 elements. ReDim
             ' without Preserve clears existing data on every mode change.
-            If ModBusModePub = 3 Or ModBusModePub = 4 Then
+            If ModBusModePub = EnModBusMode.SlaveRtu Or ModBusModePub = EnModBusMode.SlaveAscii Then
                 ReDim ModData(50000)
             Else
                 ReDim ModData(5)

@@ -85,8 +85,8 @@ Partial Public Class ModComTCP
         End If
 
 
-        ' ModBusModePub = 4 is handled as ASCII, the same as EnModBusMode.Ascii.
-        If ModBusModePub = 4 Then
+        ' ModBusModePub = EnModBusMode.SlaveAscii is handled as ASCII, the same as EnModBusMode.Ascii.
+        If ModBusModePub = EnModBusMode.SlaveAscii Then
             LRCTimer = Now
             ' ASCII frames are waited for until more than 16 bytes arrive, RTU frames until more
             ' than 7. DateDiff counts whole-second boundaries, so the limit falls between about
@@ -118,7 +118,7 @@ Partial Public Class ModComTCP
 
         ' An ASCII request is read whole, up to its closing CR LF: functions 15 and 16 run past the
         ' first 17 characters.
-        If (m_ModBusMode = EnModBusMode.Ascii) Or (ModBusModePub = 4) Then
+        If (m_ModBusMode = EnModBusMode.Ascii) Or (ModBusModePub = EnModBusMode.SlaveAscii) Then
             LRCTimer = Now
             Do Until (Wchar(RcvSz - 1) = 10) Or (RcvSz = Wchar.Length) Or (TimeToExit > 1)
                 If MSComm2.BytesToRead > 0 Then RcvSz += MSComm2.Read(Wchar, RcvSz, Math.Min(MSComm2.BytesToRead, Wchar.Length - RcvSz))
@@ -159,7 +159,7 @@ Partial Public Class ModComTCP
         End If
         ''****************
         tempi = 7
-        If (m_ModBusMode = EnModBusMode.Ascii) Or (ModBusModePub = 4) Then
+        If (m_ModBusMode = EnModBusMode.Ascii) Or (ModBusModePub = EnModBusMode.SlaveAscii) Then
             tempi = RcvSz - 3
             PLCComm.CAscToBinary(Wchar, tempi)
             Lrc = MakeLRCBytes(Wchar, tempi)
@@ -782,7 +782,7 @@ Rejected: 'Rejected message
             tempI3 = 6
         End If
 
-        If (m_ModBusMode = EnModBusMode.Ascii) Or (ModBusModePub = 4) Then
+        If (m_ModBusMode = EnModBusMode.Ascii) Or (ModBusModePub = EnModBusMode.SlaveAscii) Then
 
             temp_SendbuffVB = ":"
             For tempAsc = 0 To tempI3 - 1
@@ -807,7 +807,7 @@ Rejected: 'Rejected message
 
         RWdoneTimer = Now()
 
-        If (m_ModBusMode = EnModBusMode.Ascii) Or (ModBusModePub = 4) Then
+        If (m_ModBusMode = EnModBusMode.Ascii) Or (ModBusModePub = EnModBusMode.SlaveAscii) Then
             SendString(tempS1, temp_SendbuffVB)
         Else
             SendBytes(tempS1, TempSendBuff, (tempI3 + 2))

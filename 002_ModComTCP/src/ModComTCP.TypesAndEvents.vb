@@ -309,7 +309,7 @@ Partial Public Class ModComTCP
         End If
         ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
         '''''''''''''''''''''''''''''''''''''''''''''' ASCII Message Format Routine ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
-        If m_ModBusMode = EnModBusMode.Ascii Or ModBusModePub = 4 Then ' modbus slave ascii mode
+        If m_ModBusMode = EnModBusMode.Ascii Or ModBusModePub = EnModBusMode.SlaveAscii Then ' modbus slave ascii mode
             MmodIndex = ":"
             For k = 0 To ModMessLen - 1
                 ' Pads each byte to two digits: 10 becomes "0A".
@@ -359,9 +359,8 @@ Partial Public Class ModComTCP
     Private Sub MSComm2_DataReceived(ByVal sender As Object, ByVal e As System.IO.Ports.SerialDataReceivedEventArgs) Handles MSComm2.DataReceived
         Dim n As Integer
         Dim response As String
-        ' 3 and 4 are the SlaveRtu and SlaveAscii values of EnModBusMode.
         If Not ModemInitMode Then ' on read event
-            If ModBusModePub = 3 Or ModBusModePub = 4 Then
+            If ModBusModePub = EnModBusMode.SlaveRtu Or ModBusModePub = EnModBusMode.SlaveAscii Then
                 ReadModSlvResp()
             Else
                 ReadMRegResp()

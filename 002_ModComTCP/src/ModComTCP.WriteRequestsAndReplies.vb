@@ -188,7 +188,7 @@ Partial Public Class ModComTCP
         ' echo and not as read data.
         Wdone = 0
         RWdoneTimer = Now
-        If m_ModBusMode = ModComTCP.EnModBusMode.Ascii Or ModBusModePub = 4 Then
+        If m_ModBusMode = ModComTCP.EnModBusMode.Ascii Or ModBusModePub = ModComTCP.EnModBusMode.SlaveAscii Then
             SendString(BytesRecCount, TX)
         Else
             SendBytes(BytesRecCount, TX_array, 8)
@@ -235,7 +235,7 @@ Partial Public Class ModComTCP
         ' The reply echoes slave, function, offset and count: 8 bytes with the CRC, 17 characters
         ' in ASCII.
         BytesToRead = 8
-        If m_ModBusMode = ModComTCP.EnModBusMode.Ascii Or ModBusModePub = 4 Then
+        If m_ModBusMode = ModComTCP.EnModBusMode.Ascii Or ModBusModePub = ModComTCP.EnModBusMode.SlaveAscii Then
             TX = ":"
             For i = 0 To TxLen - 1
                 TX = TX & Microsoft.VisualBasic.Strings.Right("00" & Hex(TX_array(i)), 2)
@@ -260,7 +260,7 @@ Partial Public Class ModComTCP
         MSComm2.ReceivedBytesThreshold = BytesToRead
         Wdone = 0
         RWdoneTimer = Now
-        If m_ModBusMode = ModComTCP.EnModBusMode.Ascii Or ModBusModePub = 4 Then
+        If m_ModBusMode = ModComTCP.EnModBusMode.Ascii Or ModBusModePub = ModComTCP.EnModBusMode.SlaveAscii Then
             SendString(1, TX)
         Else
             SendBytes(1, TX_array, TxLen + 2)

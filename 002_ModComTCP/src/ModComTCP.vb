@@ -259,22 +259,22 @@ Imports System.IO.Ports
 		MSComm2.ReadTimeout = 500
 		MSComm2.WriteTimeout = 500
 		
-		' Modes 3 and 4 get ModData with upper bound 50000 (50001 elements, index 0 to 50000).
+		' The two slave modes get ModData with upper bound 50000 (50001 elements, index 0 to 50000).
 		' Every other mode gets upper bound 5 (6 elements).
-		If ModBusModePub = 3 Or ModBusModePub = 4 Then
+		If ModBusModePub = EnModBusMode.SlaveRtu Or ModBusModePub = EnModBusMode.SlaveAscii Then
 			ReDim ModData(50000)
 		Else
 			ReDim ModData(5)
 		End If
 		
-		' At design time all three timers are always switched off. At run time only modes 3 and 4
+		' At design time all three timers are always switched off. At run time only the two slave modes
 		' switch them off, and other modes keep whatever state they had after
 		' UserControl_Initialize.
 		If Not Me.DesignMode Then
 			' At run time the control is always hidden, so only the designer ever shows its
 			' bitmap.
 			Me.Visible = False
-			If ModBusModePub = 3 Or ModBusModePub = 4 Then
+			If ModBusModePub = EnModBusMode.SlaveRtu Or ModBusModePub = EnModBusMode.SlaveAscii Then
 				Timer1.Enabled = False 'disable timer if in Ethernet mode
 				Timer2.Enabled = False 'disable timer if in Ethernet mode
 				Timer3.Enabled = False 'disable timer if in Ethernet mode
