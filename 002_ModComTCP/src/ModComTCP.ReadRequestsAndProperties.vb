@@ -149,14 +149,12 @@ Partial Public Class ModComTCP
 
                     Case 5
                         Offset = StartAdd
-                        NumOfRegs = NumOfRegs
                         ' Classes 5 and 7 expect 4 reply bytes per item.
                         RtuLen = NumOfRegs * 4 + 5
                         MOD_FUNC = 3
                         ModFuncEx = 5
                     Case 7
                         Offset = StartAdd
-                        NumOfRegs = NumOfRegs
                         RtuLen = NumOfRegs * 4 + 5
                         MOD_FUNC = 3
                         ModFuncEx = 7
@@ -357,13 +355,11 @@ Partial Public Class ModComTCP
 
                     Case 5
                         Offset = StartAdd
-                        NumOfRegs = NumOfRegs
                         RtuLen = NumOfRegs * 4 + 5
                         MOD_FUNC = 3
                         ModFuncEx = 5
                     Case 7
                         Offset = StartAdd
-                        NumOfRegs = NumOfRegs
                         RtuLen = NumOfRegs * 4 + 5
                         MOD_FUNC = 3
                         ModFuncEx = 7

@@ -149,7 +149,7 @@ Partial Public Class ModComTCP
                                 ReadValue(i) = LongFloatToDec(CInt(vInputStates(cmod)), CInt(vInputStates(cmod + 1)))
                             ElseIf m_ioWOrdOrder = ModComTCP.enWordOrder.LowByteFirst Then
                                 '('--- assume low byte first 
-                                ReadValue(i) = LongFloatToDec(CInt(CLng(vInputStates(cmod + 1))), CInt(CLng(vInputStates(cmod))))
+                                ReadValue(i) = LongFloatToDec(CInt(vInputStates(cmod + 1)), CInt(vInputStates(cmod)))
                             End If
                             cmod = cmod + 2
                         Next i
@@ -160,7 +160,7 @@ Partial Public Class ModComTCP
                             ReadValue = LongFloatToDec(CInt(vInputStates(cmod)), CInt(vInputStates(cmod + 1)))
                         ElseIf m_ioWOrdOrder = ModComTCP.enWordOrder.LowByteFirst Then
                             '('--- assume low byte first 
-                            ReadValue = LongFloatToDec(CInt(CLng(vInputStates(cmod + 1))), CInt(CLng(vInputStates(cmod))))
+                            ReadValue = LongFloatToDec(CInt(vInputStates(cmod + 1)), CInt(vInputStates(cmod)))
                         End If
                     End If
                 ElseIf ReadValue.GetType().Name = "String" Then
@@ -196,7 +196,7 @@ Partial Public Class ModComTCP
                 KCNT = 1
                 ' Coil and discrete-input replies pack eight points per byte. Each byte fills
                 ' eight consecutive entries, taking bit index 0 through 7 in order.
-                For i = 9 To Min(CInt(RecLen), UBound(vdread))
+                For i = 9 To Min(RecLen, UBound(vdread))
                     BitY = vdread(i) 'get the first byte
                     i2 = 0
                     Do

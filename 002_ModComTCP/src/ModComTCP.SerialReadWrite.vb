@@ -290,7 +290,7 @@ LInit:
 
         Dim a As Integer
         'Case: indirect reference to specific tag for send message
-        If InStr(1, CStr(Address), CStr(";"), vbBinaryCompare) > 0 Then 'Plc slave and its Tag address are provided by the client user
+        If InStr(1, CStr(Address), ";", vbBinaryCompare) > 0 Then 'Plc slave and its Tag address are provided by the client user
             slave = -1
             a = PLCComm.ParseAdd(Address, ModAdd, slave, 0, 0, 0, 0, 0)
         Else

@@ -169,7 +169,7 @@ Partial Public Class ModComTCP
             RcvLrc = Wchar(CInt((tempi / 2) - 1))
             tempi = (tempi / 2) - 1
             If RcvLrc <> Lrc Then
-                PLCComm.recorderror(CShort(245))
+                PLCComm.recorderror(245)
                 Rdone = True
                 Wdone = True
                 RespModErr = True
@@ -178,11 +178,11 @@ Partial Public Class ModComTCP
 
         Else
             tempi = RcvSz - 2
-            Lrc = CInt(Crc.crc_verVb(Wchar, tempi, crcout1, crcout2))
+            Lrc = Crc.crc_verVb(Wchar, tempi, crcout1, crcout2)
             ' The CRC bytes are compared in the order crc_verVb returns them, the same order the
             ' reply appends them.
             If (crcout1 <> Wchar(tempi)) Or (crcout2 <> Wchar(tempi + 1)) Then
-                PLCComm.recorderror(CShort(245))
+                PLCComm.recorderror(245)
                 Rdone = True
                 Wdone = True
                 RespModErr = True
@@ -341,7 +341,7 @@ ModDone:
 ' Range and length failures use the same error code as checksum failures. They send no reply and
 ' are reported with RespModErr set.
 BadFrame:
-        PLCComm.recorderror(CShort(245))
+        PLCComm.recorderror(245)
         Rdone = True
         Wdone = True
         RespModErr = True
@@ -794,7 +794,7 @@ Rejected: 'Rejected message
             temp_SendbuffVB = temp_SendbuffVB & vbCrLf
 
         Else
-            CrcVal = CInt(Crc.crc_verVb(TempSendBuff, tempI3, TempByte1, TempByte2))
+            CrcVal = Crc.crc_verVb(TempSendBuff, tempI3, TempByte1, TempByte2)
 
             temp = (Chr(TempByte1) & Chr(TempByte2))
 
