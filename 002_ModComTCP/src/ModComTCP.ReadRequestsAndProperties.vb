@@ -2,15 +2,15 @@ Partial Public Class ModComTCP
 	Inherits System.Windows.Forms.UserControl
 	
 	Private Function ReadModRegsTCP_rtu(ByRef slave As Short, ByRef add As Object, ByRef NumOfRegs As Short) As Short
-		Dim F_CODE As Short
+		Dim SlaveID As Short
         Dim RtuStr As String
         Dim adCheck As Object
         Dim RtuLen As Short
         Dim StartAdd As Integer
         Dim ilen As Short
         Dim RegHLen As Short
-        Dim TCPresp(125) As Byte
-        Dim TCPresplen As Short
+        Dim ReqBytes(125) As Byte
+        Dim ReqLen As Short
         Dim tmr1 As Date
         Dim templen As Short
 
@@ -22,11 +22,11 @@ Partial Public Class ModComTCP
 
         StartAdd = add
         adCheck = LTrim(add)
-        F_CODE = slave
-        ' F_CODE is the slave number made positive. Only the binary frame uses it, as its unit ID;
+        SlaveID = slave
+        ' SlaveID is the slave number made positive. Only the binary frame uses it, as its unit ID;
         ' the ASCII frame formats slave directly.
-        If (F_CODE) < 0 Then
-            F_CODE = F_CODE * -1
+        If (SlaveID) < 0 Then
+            SlaveID = SlaveID * -1
         End If
 
         ReadModRegsTCP_rtu = 0
@@ -180,27 +180,27 @@ Partial Public Class ModComTCP
                     xactionID = 1
                 End If
 
-                TCPresp(0) = xactionID >> 8
-                TCPresp(1) = xactionID And &HFF
+                ReqBytes(0) = xactionID >> 8
+                ReqBytes(1) = xactionID And &HFF
 
-                TCPresp(2) = 0
-                TCPresp(3) = 0
+                ReqBytes(2) = 0
+                ReqBytes(3) = 0
 
-                TCPresp(4) = 0
+                ReqBytes(4) = 0
                 ' Bytes 0-5 are the Modbus TCP header: transaction ID, protocol ID 0, and a length
-                ' of 6 that counts the unit ID plus the five PDU bytes after it. With TCPresplen =
+                ' of 6 that counts the unit ID plus the five PDU bytes after it. With ReqLen =
                 ' 6 the send below puts out 12 bytes.
-                TCPresp(5) = 6
+                ReqBytes(5) = 6
 
-                TCPresp(6) = F_CODE
-                TCPresp(7) = MOD_FUNC
+                ReqBytes(6) = SlaveID
+                ReqBytes(7) = MOD_FUNC
                 ' Offset and NumOfRegs go out high byte first and must stay within 0..65535.
                 ' Outside that range the Byte assignments fail.
-                TCPresp(8) = Offset \ &H100S
-                TCPresp(9) = Offset Mod &H100S
-                TCPresp(10) = NumOfRegs \ &H100S
-                TCPresp(11) = NumOfRegs Mod &H100S
-                TCPresplen = 6
+                ReqBytes(8) = Offset \ &H100S
+                ReqBytes(9) = Offset Mod &H100S
+                ReqBytes(10) = NumOfRegs \ &H100S
+                ReqBytes(11) = NumOfRegs Mod &H100S
+                ReqLen = 6
             End If
 
 
@@ -213,7 +213,7 @@ Partial Public Class ModComTCP
             If m_ModBusMode = EnModBusMode.Ascii Or ModBusModePub = EnModBusMode.SlaveAscii Then
                 tcpip.clientSendData(System.Text.Encoding.ASCII.GetBytes(RtuStr), Len(RtuStr))
             Else
-                tcpip.clientSendData(TCPresp, TCPresplen + 6)
+                tcpip.clientSendData(ReqBytes, ReqLen + 6)
             End If
 
             RWTimer = Now
@@ -228,7 +228,7 @@ Partial Public Class ModComTCP
     End Function
 	
 	Private Function ReadModRegs_rtu(ByRef slave As Short, ByRef add As Object, ByRef NumOfRegs As Short) As Short
-		Dim F_CODE As Short
+		Dim SlaveID As Short
         Dim RtuStr As String
         Dim adCheck As Object
         Dim RtuLen As Short
@@ -236,8 +236,8 @@ Partial Public Class ModComTCP
         Dim ilen As Short
         Dim RegHLen As Short
         Dim Lthreshold As Short
-        Dim TCPresp(125) As Byte
-        Dim TCPresplen As Short
+        Dim ReqBytes(125) As Byte
+        Dim ReqLen As Short
         Dim tmr1 As Date
         Dim A As Byte, B As Byte
         Dim HexString As String
@@ -250,9 +250,9 @@ Partial Public Class ModComTCP
 
         StartAdd = add
         adCheck = LTrim(add)
-        F_CODE = slave
-        If (F_CODE) < 0 Then
-            F_CODE = F_CODE * -1
+        SlaveID = slave
+        If (SlaveID) < 0 Then
+            SlaveID = SlaveID * -1
         End If
 
         ReadModRegs_rtu = 0
@@ -282,7 +282,7 @@ Partial Public Class ModComTCP
                 End If
             End If
 
-            TCPresplen = 7
+            ReqLen = 7
             reply = ""
             If m_PLCType = EnPLCType.EnStdModbus Then
                 If Len(adCheck) = 6 Then
@@ -374,19 +374,19 @@ Partial Public Class ModComTCP
                 RtuLen = RtuLen * 2 + 1
 
             Else
-                TCPresp(0) = F_CODE
-                TCPresp(1) = MOD_FUNC
-                TCPresp(2) = Offset \ &H100S
-                TCPresp(3) = Offset Mod &H100S
-                TCPresp(4) = NumOfRegs \ &H100S
-                TCPresp(5) = NumOfRegs Mod &H100S
+                ReqBytes(0) = SlaveID
+                ReqBytes(1) = MOD_FUNC
+                ReqBytes(2) = Offset \ &H100S
+                ReqBytes(3) = Offset Mod &H100S
+                ReqBytes(4) = NumOfRegs \ &H100S
+                ReqBytes(5) = NumOfRegs Mod &H100S
                 Lthreshold = 6
                 ' The CRC is computed over the six request bytes, and A and B are appended as
                 ' bytes 6 and 7, giving the 8-byte frame sent below.
-                CRCvalue = crc.crc_verVb(TCPresp, Lthreshold, A, B)
+                CRCvalue = crc.crc_verVb(ReqBytes, Lthreshold, A, B)
                 HexString = Chr(A) & Chr(B)
-                TCPresp(6) = A
-                TCPresp(7) = B
+                ReqBytes(6) = A
+                ReqBytes(7) = B
             End If
 
             ' Stale bytes are dropped first so they don't count toward the receive threshold set
@@ -404,7 +404,7 @@ Partial Public Class ModComTCP
             If m_ModBusMode = EnModBusMode.Ascii Or ModBusModePub = EnModBusMode.SlaveAscii Then
                 SendString(ilen, RtuStr)
             Else
-                SendBytes(ilen, TCPresp, 8)
+                SendBytes(ilen, ReqBytes, 8)
             End If
 
             RWTimer = Now
@@ -782,7 +782,7 @@ Partial Public Class ModComTCP
                             ' exceed the static array.
                             v(j) = v(j) + Timer2.Interval
 
-                            If v(j) >= Scan_Rate(j).RATE_Renamed Then
+                            If v(j) >= Scan_Rate(j).Rate Then
 
                                 RegName = Scan_Rate(j).REGS
 

@@ -15,7 +15,7 @@ Partial Public Class ModComTCP
     ''' </summary>
     Public Function ReadPLCtcp(ByRef Address As String, ByRef ReadValue As Object, Optional ByRef ReadSize As Object = Nothing) As Short
         Dim TagId As Object
-        Dim Len1 As Integer
+        Dim RegAddress As Integer
         Dim PLCAddress As Short
         Dim Ierr As String
         Dim acub As Short
@@ -47,14 +47,14 @@ Partial Public Class ModComTCP
         If IsNumeric(Address) Then
             ' A numeric address is taken as the register number. PLCAddress -1 means the station
             ' comes from PLCAdd.
-            Len1 = CInt(Address)
+            RegAddress = CInt(Address)
             PLCAddress = -1
         Else
             ' Addresses containing ";" are parsed by ParseAdd. A result of -1 means success, and
             ' any other value is returned to the caller unchanged.
             If InStr(1, Address, ";") > 0 Then
                 PLCAddress = -1
-                ntime = PLCComm.ParseAdd(Address, Len1, PLCAddress, 0, 0, 0, 0, 0)
+                ntime = PLCComm.ParseAdd(Address, RegAddress, PLCAddress, 0, 0, 0, 0, 0)
                 If ntime <> -1 Then
                     ReadPLCtcp = ntime
                     Exit Function
@@ -69,7 +69,7 @@ Partial Public Class ModComTCP
                 Dim regab As Object
                 regab = PLCComm.MESS(TagId).REGAB
                 PLCAddress = -1
-                ntime = PLCComm.ParseAdd(regab, Len1, PLCAddress, 0, 0, 0, 0, 0)
+                ntime = PLCComm.ParseAdd(regab, RegAddress, PLCAddress, 0, 0, 0, 0, 0)
                 If ntime <> -1 Then
                     ReadPLCtcp = ntime
                     Exit Function
@@ -98,7 +98,7 @@ Partial Public Class ModComTCP
                 dindex = ReadSize * 2
             End If
 
-            ReadModRegsTCP_rtu(acub, Len1, dindex)
+            ReadModRegsTCP_rtu(acub, RegAddress, dindex)
 
             Dim vdread() As Byte
             ReDim vdread(500)
@@ -232,7 +232,7 @@ Partial Public Class ModComTCP
     ''' </summary>
     Public Function WritePLCtcp(ByRef Address As String, ByRef WriteValue As Object, Optional ByRef WriteSize As Object = Nothing) As Short
         Dim TagId As Object
-        Dim Len1 As Integer
+        Dim RegAddress As Integer
         Dim PLCAddress As Short
         Dim Ierr As String
         Dim acub As Short
@@ -255,12 +255,12 @@ Partial Public Class ModComTCP
 
         '---- evaluate value writing to
         If IsNumeric(Address) Then
-            Len1 = CInt(Address)
+            RegAddress = CInt(Address)
             PLCAddress = -1
         Else
             If InStr(1, Address, ";") > 0 Then
                 PLCAddress = -1
-                ntime = PLCComm.ParseAdd(Address, Len1, PLCAddress, 0, 0, 0, 0, 0)
+                ntime = PLCComm.ParseAdd(Address, RegAddress, PLCAddress, 0, 0, 0, 0, 0)
                 If ntime <> -1 Then
                     WritePLCtcp = ntime
                     Exit Function
@@ -274,7 +274,7 @@ Partial Public Class ModComTCP
                 Dim regab As Object
                 regab = PLCComm.MESS(TagId).REGAB
                 PLCAddress = -1
-                ntime = PLCComm.ParseAdd(regab, Len1, PLCAddress, 0, 0, 0, 0, 0)
+                ntime = PLCComm.ParseAdd(regab, RegAddress, PLCAddress, 0, 0, 0, 0, 0)
                 If ntime <> -1 Then
                     WritePLCtcp = ntime
                     Exit Function
@@ -338,9 +338,9 @@ Partial Public Class ModComTCP
 
             ' One register goes out as a scalar (function 5 or 6), several as an array (function 16).
             If dindex = 1 Then
-                WriteModRegTCP_Rtu(acub, Len1, WriteRegs(1), dindex)
+                WriteModRegTCP_Rtu(acub, RegAddress, WriteRegs(1), dindex)
             Else
-                WriteModRegTCP_Rtu(acub, Len1, WriteRegs, dindex)
+                WriteModRegTCP_Rtu(acub, RegAddress, WriteRegs, dindex)
             End If
 
             Dim vdread() As Byte
@@ -369,7 +369,7 @@ Partial Public Class ModComTCP
     Public Function ReadPLC(ByRef Address As String, ByRef ReadValue() As Double, Optional ByRef ReadSize As Object = Nothing, Optional ByRef ioType As Short = 0) As Short
         Dim k As Short
         Dim TagId As Object
-        Dim Len1 As Integer
+        Dim RegAddress As Integer
         Dim PLCAddress As Short
         Dim ntime As Short 'use to tell the time requested for PLC to finish
 
@@ -413,12 +413,12 @@ Partial Public Class ModComTCP
 
         '---- evaluate value reading from
         If IsNumeric(Address) Then
-            Len1 = CInt(Address)
+            RegAddress = CInt(Address)
             PLCAddress = -1
         Else
             If InStr(1, Address, ";") > 0 Then
                 PLCAddress = -1
-                ntime = PLCComm.ParseAdd(Address, Len1, PLCAddress, 0, 0, 0, 0, 0)
+                ntime = PLCComm.ParseAdd(Address, RegAddress, PLCAddress, 0, 0, 0, 0, 0)
                 If ntime <> -1 Then
                     ReadPLC = ntime
                     Exit Function
@@ -432,7 +432,7 @@ Partial Public Class ModComTCP
                 Dim regab As Object
                 regab = PLCComm.MESS(TagId).REGAB
                 PLCAddress = -1
-                ntime = PLCComm.ParseAdd(regab, Len1, PLCAddress, 0, 0, 0, 0, 0)
+                ntime = PLCComm.ParseAdd(regab, RegAddress, PLCAddress, 0, 0, 0, 0, 0)
                 If ntime <> -1 Then
                     ReadPLC = ntime
                     Exit Function
@@ -450,7 +450,7 @@ Partial Public Class ModComTCP
         If Me.DataCommBusy Then   ' this is another PLC is using the comm port
             ntime = 966
         Else
-            ntime = Me.readmodregs_wait(k, Len1, dindex, ReadValue, ioType)
+            ntime = Me.readmodregs_wait(k, RegAddress, dindex, ReadValue, ioType)
         End If
         ReadPLC = ntime
     End Function
@@ -472,7 +472,7 @@ Partial Public Class ModComTCP
         Dim k As Short
 
         Dim TagId
-        Dim Len1 As Integer
+        Dim RegAddress As Integer
         Dim PLCAddress As Short
         Dim ntime As Short 'use to tell the time requested for PLC to finish
         If MSComm2.IsOpen = False Then
@@ -507,12 +507,12 @@ Partial Public Class ModComTCP
 
         '---- evaluate value reading from
         If IsNumeric(Address) Then
-            Len1 = CInt(Address)
+            RegAddress = CInt(Address)
             PLCAddress = -1
         Else
             If InStr(1, Address, ";") > 0 Then
                 PLCAddress = -1
-                ntime = PLCComm.ParseAdd(Address, Len1, PLCAddress, 0, 0, 0, 0, 0)
+                ntime = PLCComm.ParseAdd(Address, RegAddress, PLCAddress, 0, 0, 0, 0, 0)
                 If ntime <> -1 Then
                     ReadPLCString = ntime
                     Exit Function
@@ -526,7 +526,7 @@ Partial Public Class ModComTCP
                 Dim regab As Object
                 regab = PLCComm.MESS(TagId).REGAB
                 PLCAddress = -1
-                ntime = PLCComm.ParseAdd(regab, Len1, PLCAddress, 0, 0, 0, 0, 0)
+                ntime = PLCComm.ParseAdd(regab, RegAddress, PLCAddress, 0, 0, 0, 0, 0)
                 If ntime <> -1 Then
                     ReadPLCString = ntime
                     Exit Function
@@ -546,7 +546,7 @@ Partial Public Class ModComTCP
         If Me.DataCommBusy Then   ' this is another PLC is using the comm port
             ntime = 966
         Else
-            ntime = Me.readmodregs_wait(k, Len1, dindex, ReadValue, ioType)
+            ntime = Me.readmodregs_wait(k, RegAddress, dindex, ReadValue, ioType)
 
 
         End If
@@ -585,7 +585,7 @@ Partial Public Class ModComTCP
         Dim k As Short
         Dim clmb As Short
         Dim TagId
-        Dim Len1 As Integer
+        Dim RegAddress As Integer
         Dim PLCAddress As Short
         Dim ntime As Short 'use to tell the time requested for PLC to finish
         If PLCComm.ProtectOn = -1 Then
@@ -605,12 +605,12 @@ Partial Public Class ModComTCP
         '---- evaluate value reading from
         On Error Resume Next
         If IsNumeric(Address) Then
-            Len1 = CInt(Address)
+            RegAddress = CInt(Address)
             PLCAddress = -1
         Else
             If InStr(1, Address, ";") > 0 Then
                 PLCAddress = -1
-                ntime = PLCComm.ParseAdd(Address, Len1, PLCAddress, 0, 0, 0, 0, 0)
+                ntime = PLCComm.ParseAdd(Address, RegAddress, PLCAddress, 0, 0, 0, 0, 0)
                 If ntime <> -1 Then
                     ReadPLCNW = ntime
                     Exit Function
@@ -624,7 +624,7 @@ Partial Public Class ModComTCP
                 Dim regab As Object
                 regab = PLCComm.MESS(TagId).REGAB
                 PLCAddress = -1
-                ntime = PLCComm.ParseAdd(regab, Len1, PLCAddress, 0, 0, 0, 0, 0)
+                ntime = PLCComm.ParseAdd(regab, RegAddress, PLCAddress, 0, 0, 0, 0, 0)
                 If ntime <> -1 Then
                     ReadPLCNW = ntime
                     Exit Function
@@ -639,7 +639,7 @@ Partial Public Class ModComTCP
         End If
 
         clmb = ReadSize
-        ntime = Me.ReadModRegs_rtu(k, Len1, clmb)
+        ntime = Me.ReadModRegs_rtu(k, RegAddress, clmb)
 
         ReadPLCNW = ntime
     End Function
@@ -651,7 +651,7 @@ Partial Public Class ModComTCP
 
         Dim k As Short
         Dim TagId
-        Dim Len1 As Integer
+        Dim RegAddress As Integer
         Dim PLCAddress As Short
         Dim ntime As Short 'use to tell the time requested for PLC to finish
         If MSComm2.IsOpen = False Then
@@ -688,12 +688,12 @@ Partial Public Class ModComTCP
         '---- evaluate value reading from 
         On Error Resume Next
         If IsNumeric(Address) Then
-            Len1 = CInt(Address)
+            RegAddress = CInt(Address)
             PLCAddress = -1
         Else
             If InStr(1, Address, ";") > 0 Then
                 PLCAddress = -1
-                ntime = PLCComm.ParseAdd(Address, Len1, PLCAddress, 0, 0, 0, 0, 0)
+                ntime = PLCComm.ParseAdd(Address, RegAddress, PLCAddress, 0, 0, 0, 0, 0)
                 If ntime <> -1 Then
                     ReadDevice = ntime
                     Exit Function
@@ -707,7 +707,7 @@ Partial Public Class ModComTCP
                 Dim regab As Object
                 regab = PLCComm.MESS(TagId).REGAB
                 PLCAddress = -1
-                ntime = PLCComm.ParseAdd(regab, Len1, PLCAddress, 0, 0, 0, 0, 0)
+                ntime = PLCComm.ParseAdd(regab, RegAddress, PLCAddress, 0, 0, 0, 0, 0)
                 If ntime <> -1 Then
                     ReadDevice = ntime
                     Exit Function
@@ -722,7 +722,7 @@ Partial Public Class ModComTCP
         End If
 
         ' dindex is doubled for float ioTypes, just as in ReadPLC.
-        ntime = Me.ReadModRegs_rtu(k, Len1, dindex)
+        ntime = Me.ReadModRegs_rtu(k, RegAddress, dindex)
 
         ReadDevice = ntime
     End Function

@@ -130,7 +130,7 @@ Partial Public Class ModComTCP
         ' Flags are Short, and -1 stands for True, so nothing is sent while Wnext is True.
         If Wnext = -1 Then Exit Sub
         Dim RespAddress As Object, Time1 As Date
-        Dim MmodArrayOffset As Short, MmodIndex As String
+        Dim MmodArrayOffset As Short, ReplyFrame As String
         Dim NumOfRegs1 As Short
 
         Time1 = Now
@@ -187,7 +187,7 @@ Partial Public Class ModComTCP
 
             ' The binary frame string is built alongside ModByte. ASCII framing below rebuilds
             ' from ModByte alone, so both must stay in step.
-            MmodIndex = Chr(DeviceAddress) & Chr(WModFunc)
+            ReplyFrame = Chr(DeviceAddress) & Chr(WModFunc)
 
             ModByte(0) = DeviceAddress
             ModByte(1) = WModFunc
@@ -202,7 +202,7 @@ Partial Public Class ModComTCP
                 Case 1
                     bytecnt = (NumOfRegs - 1) \ 8 + 1
                     ModByte(2) = bytecnt
-                    MmodIndex = MmodIndex & Chr(bytecnt)
+                    ReplyFrame = ReplyFrame & Chr(bytecnt)
                     ModIndexLoc = Address
                     ' The first coil goes into bit 0 of byte 3. Only a value of exactly 1 sets a
                     ' bit. Counting stops at NumOfRegs, so 10 coils leave bits 2 to 7 of the
@@ -220,19 +220,19 @@ Partial Public Class ModComTCP
                     Next KK
                     RegIndex = 2
                     For KK = 1 To bytecnt
-                        MmodIndex = MmodIndex & Chr(ModByte(RegIndex + KK))
+                        ReplyFrame = ReplyFrame & Chr(ModByte(RegIndex + KK))
                     Next KK
                     ' ModMessLen never includes the checksum; the framing step adds it.
                     ModMessLen = 3 + bytecnt
                 Case 3
                     bytecnt = NumOfRegs * 2
                     ModByte(2) = bytecnt
-                    MmodIndex = MmodIndex & Chr(bytecnt)
+                    ReplyFrame = ReplyFrame & Chr(bytecnt)
                     RegIndex = 3
                     For KK = 0 To NumOfRegs - 1
                         ' Registers go high byte first: 258 becomes 1, 2. Each value must lie in 0
                         ' to 65535 to split into two Bytes.
-                        MmodIndex = MmodIndex & Chr(MdataPar(KK + 1) \ 256) & Chr(MdataPar(KK + 1) Mod 256)
+                        ReplyFrame = ReplyFrame & Chr(MdataPar(KK + 1) \ 256) & Chr(MdataPar(KK + 1) Mod 256)
                         ModByte(RegIndex) = MdataPar(KK + 1) \ 256
                         ModByte(RegIndex + 1) = MdataPar(KK + 1) Mod 256
                         RegIndex = RegIndex + 2
@@ -241,7 +241,7 @@ Partial Public Class ModComTCP
                 Case 5
                     bytecnt = NumOfRegs * 2
                     ModByte(2) = bytecnt
-                    MmodIndex = MmodIndex & Chr(bytecnt)
+                    ReplyFrame = ReplyFrame & Chr(bytecnt)
                     MmodArrayOffset = 0
                     ' NumOfRegs counts 16-bit registers and each long fills two of them, so an
                     ' even count is expected.
@@ -254,7 +254,7 @@ Partial Public Class ModComTCP
                     RegIndex = 3
                     For KK = 1 To NumOfRegs
                         MdataPar(KK) = MData(KK - 1)
-                        MmodIndex = MmodIndex & Chr(MdataPar(KK) \ 256) & Chr(MdataPar(KK) Mod 256)
+                        ReplyFrame = ReplyFrame & Chr(MdataPar(KK) \ 256) & Chr(MdataPar(KK) Mod 256)
                         ModByte(RegIndex) = MdataPar(KK) \ 256
                         ModByte(RegIndex + 1) = MdataPar(KK) Mod 256
                         RegIndex = RegIndex + 2
@@ -263,7 +263,7 @@ Partial Public Class ModComTCP
                 Case 7
                     bytecnt = NumOfRegs * 2
                     ModByte(2) = bytecnt
-                    MmodIndex = MmodIndex & Chr(bytecnt)
+                    ReplyFrame = ReplyFrame & Chr(bytecnt)
                     MmodArrayOffset = 0
                     For KK = 1 To NumOfRegs / 2
                         ModFloat = MdataPar(KK)
@@ -276,7 +276,7 @@ Partial Public Class ModComTCP
                     RegIndex = 3
                     For KK = 1 To NumOfRegs
                         MdataPar(KK) = MData(KK - 1)
-                        MmodIndex = MmodIndex & Chr(MdataPar(KK) \ 256) & Chr(MdataPar(KK) Mod 256)
+                        ReplyFrame = ReplyFrame & Chr(MdataPar(KK) \ 256) & Chr(MdataPar(KK) Mod 256)
                         ModByte(RegIndex) = MdataPar(KK) \ 256
                         ModByte(RegIndex + 1) = MdataPar(KK) Mod 256
                         RegIndex = RegIndex + 2
@@ -286,7 +286,7 @@ Partial Public Class ModComTCP
         Else  '''  Request message Routine  ''''''''''''''''''''''''''''''''''''''''''
             ' A request carries the zero-based offset high byte first: address 40001 is sent as 0,
             ' 0.
-            MmodIndex = Chr(DeviceAddress) & Chr(WModFunc) & Chr(Offset \ 256) & Chr(Offset Mod 256)
+            ReplyFrame = Chr(DeviceAddress) & Chr(WModFunc) & Chr(Offset \ 256) & Chr(Offset Mod 256)
             ModByte(0) = DeviceAddress
             ModByte(1) = WModFunc
             ModByte(2) = Offset \ 256
@@ -295,13 +295,13 @@ Partial Public Class ModComTCP
             ' Single writes (5, 6) put the value in bytes 4 and 5. Multiple writes (15, 16) put
             ' the quantity there. The body is always 6 bytes.
             If WModFunc = 5 Or WModFunc = 6 Then
-                MmodIndex = MmodIndex & Chr(DataMod \ 256) & Chr(DataMod Mod 256)
+                ReplyFrame = ReplyFrame & Chr(DataMod \ 256) & Chr(DataMod Mod 256)
                 ModByte(4) = DataMod \ 256
                 ModByte(5) = DataMod Mod 256
             End If
 
             If WModFunc = 15 Or WModFunc = 16 Then
-                MmodIndex = MmodIndex & Chr(NumOfRegs \ 256) & Chr(NumOfRegs Mod 256)
+                ReplyFrame = ReplyFrame & Chr(NumOfRegs \ 256) & Chr(NumOfRegs Mod 256)
                 ModByte(4) = NumOfRegs \ 256
                 ModByte(5) = NumOfRegs Mod 256
             End If
@@ -310,25 +310,25 @@ Partial Public Class ModComTCP
         ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
         '''''''''''''''''''''''''''''''''''''''''''''' ASCII Message Format Routine ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
         If m_ModBusMode = EnModBusMode.Ascii Or ModBusModePub = EnModBusMode.SlaveAscii Then ' modbus slave ascii mode
-            MmodIndex = ":"
+            ReplyFrame = ":"
             For k = 0 To ModMessLen - 1
                 ' Pads each byte to two digits: 10 becomes "0A".
-                MmodIndex = MmodIndex & Strings.Right("00" & Hex(ModByte(k)), 2)  'Convert frame to Asci
+                ReplyFrame = ReplyFrame & Strings.Right("00" & Hex(ModByte(k)), 2)  'Convert frame to Asci
             Next k
-            MmodIndex = MmodIndex & MakeLRC(MmodIndex)
-            MmodIndex = MmodIndex & vbCr & vbLf
+            ReplyFrame = ReplyFrame & MakeLRC(ReplyFrame)
+            ReplyFrame = ReplyFrame & vbCr & vbLf
         Else ' modbus slave binary mode
             ' The CRC covers only the first ModMessLen bytes. Modbus RTU sends it low byte first.
             crc = crc_verVb(ModByte, ModMessLen, CRCLo, CRCHi)
             crcString = Chr(CRCLo) & Chr(CRCHi) 'Convert CRC frame to ASCII
-            MmodIndex = MmodIndex & crcString
+            ReplyFrame = ReplyFrame & crcString
         End If
         ''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''''
 
 
         RWdoneTimer = Now
 
-        SendString(j1, MmodIndex)
+        SendString(j1, ReplyFrame)
 
         RWTimer = Now
         Exit Sub

@@ -20,7 +20,7 @@ Public Module PLCComm
     ''' </summary>
     Public Structure ScanRateGroup
         Dim GroupScanOn As Boolean
-        Dim RATE_Renamed As Integer
+        Dim Rate As Integer
         Dim REGS As Object
         Dim quantity As Short
         Dim FloatType As Short
