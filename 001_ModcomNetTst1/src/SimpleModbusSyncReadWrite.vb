@@ -114,7 +114,6 @@ Public Class SimpleModbusSyncReadWrite
         Dim ReadReg(10) As Double
         Dim returncode As Short
         Dim ReadWordOrder As Short
-        Dim ReadReg2() As Single = New Single(10) {}
 
         ' Asks for low-byte-first order for this read, while the control's FloatWordOrder is set
         ' to high-byte-first.
